@@ -39,12 +39,12 @@ namespace eyeLog
             engine.OnPostProcess += new Kernel.OnPostProcessEventHandler(engine_OnPostProcess);
 
             DataTable dt = BuildDisplayValueTable();
-            dt.Rows.Add("Leave", (int)Constants.TableActions.Leave);
-            dt.Rows.Add("Minimum", (int)Constants.TableActions.Normal);
-            dt.Rows.Add("Standard", (int)Constants.TableActions.Advanced);
+            dt.Rows.Add("Leave", (int)Constants.TableActions.None);
+            dt.Rows.Add("Minimum", (int)Constants.TableActions.InstallMinimum);
+            dt.Rows.Add("Standard", (int)Constants.TableActions.InstallStandard);
             // The Complete action is offered only outside the Standard edition.
             if (engine.Edition != Constants.Editions.Standard)
-                dt.Rows.Add("Complete", (int)Constants.TableActions.Complete);
+                dt.Rows.Add("Complete", (int)Constants.TableActions.InstallComplete);
             dt.Rows.Add("Remove", (int)Constants.TableActions.Remove);
 
             cbAction.DisplayMember = "DisplayMember";
@@ -165,11 +165,11 @@ namespace eyeLog
                     // On version 2000 the database-events page is skipped forward, and the tables
                     // page goes straight back to the connection page below, so the two redirects
                     // must stay in step.
-                    if (engine.Version == 2000 && e.NewIndex > e.OldIndex)
+                    if (engine.Version == Constants.SqlVersion.Sql2000 && e.NewIndex > e.OldIndex)
                         e.NewIndex = myWizard.Pages.IndexOf(pageTables);
                     break;
                 case "pageDatabase":
-                    engine.Database.NewStatus = chkDatabaseTrigger.Checked ? Constants.DatabaseStatuses.Normal : Constants.DatabaseStatuses.Leave;
+                    engine.Database.NewStatus = chkDatabaseTrigger.Checked ? Constants.DatabaseStatuses.Installed : Constants.DatabaseStatuses.None;
                     // Assumes the tree has one root built from the DDL_EVENTS enum; the mask is
                     // read even when database-level logging is off, so Events keeps the tree's
                     // state either way.
@@ -177,7 +177,7 @@ namespace eyeLog
                     break;
                 case "pageTables":
                     engine.UseSchema = chkUseSchema.Checked;
-                    if (engine.Version == 2000 && e.NewIndex < e.OldIndex)
+                    if (engine.Version == Constants.SqlVersion.Sql2000 && e.NewIndex < e.OldIndex)
                         e.NewIndex = myWizard.Pages.IndexOf(pageConnection);
                     break;
             }
@@ -192,11 +192,11 @@ namespace eyeLog
                     // The checkbox is set from the engine's state and the handler is called
                     // explicitly so the tree's enabled state matches even when Checked did not
                     // change and the event did not fire.
-                    chkDatabaseTrigger.Checked = (engine.Database.NewStatus == Constants.DatabaseStatuses.Normal);
+                    chkDatabaseTrigger.Checked = (engine.Database.NewStatus == Constants.DatabaseStatuses.Installed);
                     chkDatabaseTrigger_CheckedChanged(sender, e);
                     break;
                 case "pageTables":
-                    if (engine.Version == 2000 || engine.Edition == Constants.Editions.Standard)
+                    if (engine.Version == Constants.SqlVersion.Sql2000 || engine.Edition == Constants.Editions.Standard)
                     {
                         chkUseSchema.Enabled = false;
                         chkUseSchema.Checked = false;

@@ -155,7 +155,7 @@ Namespace Core
             MsgBox("Only the default instance on the local SQL Server" & vbCrLf & _
               "is supported by eyeLog Lite Edition.", MsgBoxStyle.Information)
           End If
-        Case Editions.ELNOBEX
+        Case Editions.IPKG
           ' Exits before anything is stored, so the earlier connection settings stay in place.
           If dataSource Is Nothing OrElse Not dataSource.StartsWith("norbera") Then
             MsgBox("eyeLog ELNOBEX Edition only supports IPBExxxxx servers.", MsgBoxStyle.Information)
