@@ -158,8 +158,10 @@ namespace eyeLog
                         // Resetting to null first makes the binding source drop the old list and
                         // re-read columns, so a new database's tables show even if engine.Tables
                         // is the same list instance.
+                        myGrid.DataSource = null;
                         mySource.DataSource = null;
                         mySource.DataSource = engine.Tables;
+                        myGrid.DataSource = mySource;
                         this.Cursor = Cursors.Default;
                     }
                     // On version 2000 the database-events page is skipped forward, and the tables

@@ -252,11 +252,14 @@ Namespace Core
           End If
         End With
       Else
-        ' mDatabase is set only on Sql2005. GetSummary and GetScript read it without a check.
+        ' mDatabase is set only on Sql2005. Without it the summary and the script skip the
+        ' database-level part.
         mDatabase = Nothing
       End If
 
-      ' get table information
+      ' get table information, in a DataTable of its own: the one above types its NULL history
+      ' columns as int.
+      dt = New DataTable
       mTables.Clear()
       ' Lists user tables, excluding those named with the eyeLog prefix or owned by the eyeLog
       ' schema or user. The two subqueries find the matching log table, either "eyeLog_" plus the
@@ -330,18 +333,20 @@ Namespace Core
       sb.AppendFormat("{0}- Logging Isolation Mode  : {1}", vbCrLf, IIf(mUseSchema, "use schemas", "use prefixes"))
       sb.AppendFormat("{0}", vbCrLf)
 
-      sb.AppendFormat("{0}Database-level logging strategy:", vbCrLf)
-      sb.AppendFormat("{0}--------------------------------", vbCrLf)
-      sb.AppendFormat("{0}   - Strategy: {1}", vbCrLf, IIf(mDatabase.OldStatus = mDatabase.NewStatus, String.Format("Leave ({0})", mDatabase.OldStatus), mDatabase.NewStatus))
-      ' Event details are listed when the status changes, or when it stays Installed.
-      If mDatabase.OldStatus <> mDatabase.NewStatus OrElse mDatabase.OldStatus = DatabaseStatuses.Installed Then
-        sb.AppendFormat("{0}   - Event table: {1}", vbCrLf, mDatabase.Table)
-        sb.AppendFormat("{0}   - Trigger events: ", vbCrLf)
-        Dim et As EnumTree = New EnumTree(GetType(DDL_EVENTS))
-        Dim ls As List(Of String) = et.ParseValue(Me.Database.Events)
-        For Each s As String In ls
-          sb.AppendFormat("{0}      > {1} ", vbCrLf, s)
-        Next
+      If mDatabase IsNot Nothing Then
+        sb.AppendFormat("{0}Database-level logging strategy:", vbCrLf)
+        sb.AppendFormat("{0}--------------------------------", vbCrLf)
+        sb.AppendFormat("{0}   - Strategy: {1}", vbCrLf, IIf(mDatabase.OldStatus = mDatabase.NewStatus, String.Format("Leave ({0})", mDatabase.OldStatus), mDatabase.NewStatus))
+        ' Event details are listed when the status changes, or when it stays Installed.
+        If mDatabase.OldStatus <> mDatabase.NewStatus OrElse mDatabase.OldStatus = DatabaseStatuses.Installed Then
+          sb.AppendFormat("{0}   - Event table: {1}", vbCrLf, mDatabase.Table)
+          sb.AppendFormat("{0}   - Trigger events: ", vbCrLf)
+          Dim et As EnumTree = New EnumTree(GetType(DDL_EVENTS))
+          Dim ls As List(Of String) = et.ParseValue(Me.Database.Events)
+          For Each s As String In ls
+            sb.AppendFormat("{0}      > {1} ", vbCrLf, s)
+          Next
+        End If
       End If
       sb.AppendFormat("{0}", vbCrLf)
 
@@ -387,17 +392,19 @@ Namespace Core
       AddCommentLine(script, String.Format("- Server Version  : {1}", vbCrLf, CInt(mVersion)))
       AddCommentLine(script, String.Format("- Isolation Mode  : {1}", vbCrLf, IIf(mUseSchema, "use schemas", "use prefixes")))
 
-      AddCommentLine(script, String.Format("Database-level logging strategy:", vbCrLf))
-      AddCommentLine(script, String.Format("--------------------------------", vbCrLf))
-      AddCommentLine(script, String.Format("   - Strategy: {1}", vbCrLf, IIf(mDatabase.OldStatus = mDatabase.NewStatus, String.Format("Leave ({0})", mDatabase.OldStatus), mDatabase.NewStatus)))
-      If mDatabase.OldStatus <> mDatabase.NewStatus OrElse mDatabase.OldStatus = DatabaseStatuses.Installed Then
-        AddCommentLine(script, String.Format("   - Event table: {1}", vbCrLf, mDatabase.Table))
-        AddCommentLine(script, String.Format("   - Trigger events: ", vbCrLf))
-        Dim et As EnumTree = New EnumTree(GetType(DDL_EVENTS))
-        Dim ls As List(Of String) = et.ParseValue(Me.Database.Events)
-        For Each s As String In ls
-          AddCommentLine(script, String.Format("      > {1} ", vbCrLf, s))
-        Next
+      If mDatabase IsNot Nothing Then
+        AddCommentLine(script, String.Format("Database-level logging strategy:", vbCrLf))
+        AddCommentLine(script, String.Format("--------------------------------", vbCrLf))
+        AddCommentLine(script, String.Format("   - Strategy: {1}", vbCrLf, IIf(mDatabase.OldStatus = mDatabase.NewStatus, String.Format("Leave ({0})", mDatabase.OldStatus), mDatabase.NewStatus)))
+        If mDatabase.OldStatus <> mDatabase.NewStatus OrElse mDatabase.OldStatus = DatabaseStatuses.Installed Then
+          AddCommentLine(script, String.Format("   - Event table: {1}", vbCrLf, mDatabase.Table))
+          AddCommentLine(script, String.Format("   - Trigger events: ", vbCrLf))
+          Dim et As EnumTree = New EnumTree(GetType(DDL_EVENTS))
+          Dim ls As List(Of String) = et.ParseValue(Me.Database.Events)
+          For Each s As String In ls
+            AddCommentLine(script, String.Format("      > {1} ", vbCrLf, s))
+          Next
+        End If
       End If
 
       AddCommentLine(script, String.Format("- Table-level logging strategy:", vbCrLf))
@@ -449,7 +456,7 @@ Namespace Core
       Dim sb As StringBuilder = New StringBuilder
       RaiseEvent OnPreProcess(Me, New ProgressEventArgs(1, "Scripting database-level logging"))
       RaiseEvent OnProcess(Me, New ProgressEventArgs(i, "Scripting changes on database"))
-      mDatabase.GetScript(script)
+      If mDatabase IsNot Nothing Then mDatabase.GetScript(script)
       RaiseEvent OnPostProcess(Me, New ProgressEventArgs("Database-level changes scripted"))
 
       RaiseEvent OnPreProcess(Me, New ProgressEventArgs(mTables.Count, "Scripting table-level logging"))

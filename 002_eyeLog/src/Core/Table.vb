@@ -114,7 +114,7 @@ Public Class Table
         ' --- Checking the table status to know if the system columns are installed
         TempCount = 0
         For Each C In mSystemColumns.Values
-            If C.OldStatus = ColumnStatuses.Installed Then TempCount += 1
+            If C.OldStatus = ColumnStatuses.Installed AndAlso C.Name <> "eyeLogGuidKey" Then TempCount += 1
         Next
         mOldStatus = CType(IIf(TempCount > 0, TableStatuses.Minimum, TableStatuses.None) Or IIf(Not _HistoryName Is Nothing AndAlso _HistoryName.Length > 0, TableStatuses.Standard, TableStatuses.None), TableStatuses)
 
