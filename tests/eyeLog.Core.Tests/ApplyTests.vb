@@ -8,7 +8,7 @@ Public Class ApplyTests
     Me.fixture = fixture
   End Sub
 
-  Private Function Open(ByVal k As Kernel) As Kernel
+  Private Shared Function Open(ByVal k As Kernel) As Kernel
     k.SetServer("(local)", False, ServerFixture.Login, ServerFixture.Password)
     k.SetDatabase("Sales")
     Return k
@@ -28,16 +28,48 @@ Public Class ApplyTests
 
   <Fact>
   Public Sub ApplyMinimumReadsBackMinimum()
-    Dim orders As Table = ApplyTests.Orders(Apply(Constants.TableActions.InstallMinimum))
-    Assert.Equal(Constants.TableStatuses.Minimum, orders.OldStatus)
-    Assert.Equal(Constants.LogActions.Update, orders.OldLogging)
+    Dim table As Table = Orders(Apply(Constants.TableActions.InstallMinimum))
+    Assert.Equal(Constants.TableStatuses.Minimum, table.OldStatus)
+    Assert.Equal(Constants.LogActions.Update, table.OldLogging)
   End Sub
 
   <Fact>
   Public Sub ApplyStandardReadsBackStandardWithHistoryTable()
-    Dim orders As Table = ApplyTests.Orders(Apply(Constants.TableActions.InstallStandard))
-    Assert.Equal(Constants.TableStatuses.Standard, orders.OldStatus)
-    Assert.Equal("eyeLog_Orders", orders.HistoryName)
-    Assert.Equal(Constants.LogActions.Insert Or Constants.LogActions.Update Or Constants.LogActions.Delete, orders.OldLogging)
+    Dim table As Table = Orders(Apply(Constants.TableActions.InstallStandard))
+    Assert.Equal(Constants.TableStatuses.Standard, table.OldStatus)
+    Assert.Equal("eyeLog_Orders", table.HistoryName)
+    Assert.Equal(Constants.LogActions.Insert Or Constants.LogActions.Update Or Constants.LogActions.Delete, table.OldLogging)
+  End Sub
+
+  <Fact>
+  Public Sub RemoveAfterStandardReadsBackNone()
+    Apply(Constants.TableActions.InstallStandard)
+    Dim k As Kernel = Open(New Kernel())
+    Orders(k).SetInstallAction(Constants.TableActions.Remove)
+    k.RunScript()
+    Dim table As Table = Orders(Open(New Kernel()))
+    Assert.Equal(Constants.TableStatuses.None, table.OldStatus)
+    Assert.Equal("", table.HistoryName)
+  End Sub
+
+  <Fact>
+  Public Sub DatabaseLevelLoggingReadsBackInstalled()
+    Dim k As Kernel = Open(fixture.Seed(False))
+    k.Database.NewStatus = Constants.DatabaseStatuses.Installed
+    k.Database.Events = DDL_EVENTS.DDL_TABLE_EVENTS Or DDL_EVENTS.CREATE_VIEW
+    k.RunScript()
+    Dim database As Database = Open(New Kernel()).Database
+    Assert.Equal(Constants.DatabaseStatuses.Installed, database.OldStatus)
+    Assert.Equal("eyeLog_Sales_DATABASE_EVENTS", database.Table)
+  End Sub
+
+  <Fact>
+  Public Sub Sql2000SkipsDatabaseLevelLoggingInSummaryScriptAndApply()
+    Dim k As Kernel = Open(fixture.Seed(True))
+    Orders(k).SetInstallAction(Constants.TableActions.InstallStandard)
+    Assert.DoesNotContain("Database-level", k.GetSummary())
+    Assert.DoesNotContain("DATABASE_EVENTS", k.GetScript())
+    k.RunScript()
+    Assert.Equal(Constants.TableStatuses.Standard, Orders(Open(New Kernel())).OldStatus)
   End Sub
 End Class

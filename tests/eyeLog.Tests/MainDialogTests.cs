@@ -31,6 +31,26 @@ namespace eyeLog.Tests
         }
 
         [Fact]
+        public void ConnectionPageRefusesMissingServerAndDatabase()
+        {
+            using (MainDialog dialog = new MainDialog())
+            {
+                dialog.Show();
+                CristiPotlog.Controls.Wizard wizard = Get<CristiPotlog.Controls.Wizard>(dialog, "myWizard");
+                Button next = (Button)wizard.Controls["buttonNext"];
+                next.PerformClick();
+                next.PerformClick();
+                Assert.True(Get<Control>(dialog, "pageConnection").Visible);
+                ErrorProvider errors = Get<ErrorProvider>(dialog, "myErrors");
+                Assert.Equal("Please select a database", errors.GetError(Get<Control>(dialog, "grpDatabase")));
+                TextBox dataSource = Get<TextBox>(dialog, "txtDataSource");
+                dataSource.Text = "";
+                typeof(MainDialog).GetMethod("cbInitialCatalog_DropDown", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(dialog, new object[] { null, null });
+                Assert.Equal("Please specify the data source", errors.GetError(dataSource));
+            }
+        }
+
+        [Fact]
         public void CheckedGroupAndLeafFoldIntoMask()
         {
             using (MainDialog dialog = new MainDialog())
