@@ -157,7 +157,8 @@ namespace eyeLog
                         myServer.Text = engine.DataSource;
                         // Resetting to null first makes the binding source drop the old list and
                         // re-read columns, so a new database's tables show even if engine.Tables
-                        // is the same list instance.
+                        // is the same list instance. The grid lets go meanwhile: under Mono it would
+                        // otherwise move its current row through the emptied list and throw.
                         myGrid.DataSource = null;
                         mySource.DataSource = null;
                         mySource.DataSource = engine.Tables;

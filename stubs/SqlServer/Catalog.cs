@@ -234,21 +234,17 @@ namespace SqlServer
             switch (name.ToLowerInvariant())
             {
                 case "sysdatabases":
-                case "master..sysdatabases":
-                case "master.dbo.sysdatabases":
                     t = new VTable(new[] { "name", "dbid" }, new[] { SqlType.SysName, SqlType.SmallInt });
                     foreach (DatabaseDef d in Databases)
                         t.Rows.Add(new object[] { d.Name, (short)d.Id });
                     return t;
                 case "sysobjects":
-                case "dbo.sysobjects":
                     t = new VTable(new[] { "name", "id", "xtype", "uid", "parent_obj" },
                         new[] { SqlType.SysName, id, new SqlType("char", 2), SqlType.SmallInt, id });
                     foreach (ObjectDef o in db.Objects)
                         t.Rows.Add(new object[] { o.Name, o.Id, o.XType.PadRight(2), (short)o.SchemaId, o.ParentId });
                     return t;
                 case "syscolumns":
-                case "dbo.syscolumns":
                     t = new VTable(new[] { "name", "id", "xtype", "length", "prec", "xscale", "colid", "isnullable" },
                         new[] { SqlType.SysName, id, SqlType.TinyInt, SqlType.SmallInt, SqlType.SmallInt, SqlType.TinyInt, SqlType.SmallInt, id });
                     foreach (ObjectDef o in db.Objects.Where(o => o.XType == "U"))
@@ -259,7 +255,6 @@ namespace SqlServer
                         }
                     return t;
                 case "systypes":
-                case "dbo.systypes":
                     t = new VTable(new[] { "name", "xtype", "length" }, new[] { SqlType.SysName, SqlType.TinyInt, SqlType.SmallInt });
                     foreach (string type in FixedTypes.Keys.Concat(SizedTypes.Keys).OrderBy(k => k))
                         t.Rows.Add(new object[] { type, (byte)XType(type), MakeColumn("", type, null, null).Length });

@@ -72,7 +72,15 @@ namespace SqlServer
             CheckFree(db, schemaId, name.Last());
             ObjectDef table = new ObjectDef { Id = db.NextId++, Name = name.Last(), XType = "U", SchemaId = schemaId };
             db.Objects.Add(table);
-            AddColumns(db, name, columns);
+            try
+            {
+                AddColumns(db, name, columns);
+            }
+            catch (SqlError)
+            {
+                db.Objects.RemoveAll(o => o == table || o.ParentId == table.Id);
+                throw;
+            }
         }
 
         public static void AddColumns(DatabaseDef db, string[] name, List<NewColumn> columns)

@@ -19,7 +19,7 @@ namespace SqlServer
                 Console.Error.WriteLine("usage: SqlServer.exe <seed.sql> <login> <password> [--sql2000]");
                 return 2;
             }
-            Server server = new Server(null, args[1], args[2], Array.IndexOf(args, "--sql2000") > 2);
+            Server server = new Server(args[1], args[2], Array.IndexOf(args, "--sql2000") > 2);
             server.Seed(File.ReadAllText(args[0]));
             server.Start(0);
             Console.WriteLine("SQL Server stand-in listening on 127.0.0.1:1433");

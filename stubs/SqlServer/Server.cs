@@ -64,22 +64,20 @@ namespace SqlServer
         private TcpListener listener;
         private int nextSpid = 51;
 
-        public Server(Catalog catalog, string login, string password, bool sql2000)
+        public Server(string login, string password, bool sql2000)
         {
-            Catalog = catalog;
             this.login = login;
             this.password = password;
             Version = sql2000 ? "8.00.2039" : "9.00.1399.06";
         }
 
         /// <summary>A catalog made by running a T-SQL script whose batches are split by GO lines.</summary>
-        public Catalog Seed(string script)
+        public void Seed(string script)
         {
             Catalog = new Catalog();
             Session session = new Session { Server = this, Database = "master" };
             foreach (string batch in Regex.Split(script, @"^\s*GO\s*$", RegexOptions.Multiline | RegexOptions.IgnoreCase))
                 new Parser(session, batch, delegate { }).Run();
-            return Catalog;
         }
 
         /// <summary>Listens on 127.0.0.1:1433, waiting up to the given time for the port to be free.</summary>

@@ -9,7 +9,7 @@ Public Class ServerFixture
 
   Public Const Login As String = "sa"
   Public Const Password As String = "eyeLog-Test1"
-  Public ReadOnly Server As SqlServer.Server = New SqlServer.Server(Nothing, Login, Password, False)
+  Public ReadOnly Server As SqlServer.Server = New SqlServer.Server(Login, Password, False)
 
   Public Sub New()
     Seed(False)
