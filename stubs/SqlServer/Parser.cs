@@ -134,9 +134,7 @@ namespace SqlServer
                 {
                     string[] name = Name();
                     Expect("(");
-                    List<Ddl.NewColumn> columns = new List<Ddl.NewColumn> { Column() };
-                    while (Accept(","))
-                        columns.Add(Column());
+                    List<Ddl.NewColumn> columns = Columns();
                     Expect(")");
                     return () => Ddl.CreateTable(session.CurrentDatabase, name, columns);
                 }
@@ -150,9 +148,7 @@ namespace SqlServer
                 string[] table = Name();
                 if (Accept("ADD"))
                 {
-                    List<Ddl.NewColumn> columns = new List<Ddl.NewColumn> { Column() };
-                    while (Accept(","))
-                        columns.Add(Column());
+                    List<Ddl.NewColumn> columns = Columns();
                     return () => Ddl.AddColumns(session.CurrentDatabase, table, columns);
                 }
                 Expect("DROP");
@@ -221,6 +217,14 @@ namespace SqlServer
             if (database)
                 return () => Ddl.CreateDdlTrigger(session.CurrentDatabase, name.Last(), events, body);
             return () => Ddl.CreateTrigger(session.CurrentDatabase, name.Last(), table, events, body);
+        }
+
+        private List<Ddl.NewColumn> Columns()
+        {
+            List<Ddl.NewColumn> columns = new List<Ddl.NewColumn> { Column() };
+            while (Accept(","))
+                columns.Add(Column());
+            return columns;
         }
 
         /// <summary>A column definition: name, type, then IDENTITY, NULL, NOT NULL, PRIMARY KEY and DEFAULT in any order.</summary>

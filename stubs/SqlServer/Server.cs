@@ -25,23 +25,22 @@ namespace SqlServer
 
         public DatabaseDef CurrentDatabase
         {
-            get
-            {
-                DatabaseDef db = Server.Catalog.Database(Database);
-                if (db == null)
-                    throw new SqlError(911, string.Format("Database '{0}' does not exist. Make sure that the name is entered correctly.", Database));
-                return db;
-            }
+            get { return Find(Database); }
+        }
+
+        private DatabaseDef Find(string name)
+        {
+            DatabaseDef db = Server.Catalog.Database(name);
+            if (db == null)
+                throw new SqlError(911, string.Format("Database '{0}' does not exist. Make sure that the name is entered correctly.", name));
+            return db;
         }
 
         public Scope RootScope { get { return new Scope { Session = this }; } }
 
         public void Use(string name)
         {
-            DatabaseDef db = Server.Catalog.Database(name);
-            if (db == null)
-                throw new SqlError(911, string.Format("Database '{0}' does not exist. Make sure that the name is entered correctly.", name));
-            Database = db.Name;
+            Database = Find(name).Name;
         }
 
         public void Rollback()
