@@ -26,6 +26,20 @@ Public Class ApplyTests
     Return Open(New Kernel())
   End Function
 
+  ''' <summary>Runs the saved script batch by batch, as a query tool does; a failing batch throws.</summary>
+  Private Shared Sub RunSaved(ByVal k As Kernel)
+    Using c As New SqlClient.SqlConnection(k.ConnectionString)
+      c.Open()
+      For Each batch As String In Text.RegularExpressions.Regex.Split(k.GetScript(), "^GO\r?$", Text.RegularExpressions.RegexOptions.Multiline)
+        If batch.Trim().Length > 0 Then
+          Using cmd As New SqlClient.SqlCommand(batch, c)
+            cmd.ExecuteNonQuery()
+          End Using
+        End If
+      Next
+    End Using
+  End Sub
+
   <Fact>
   Public Sub ApplyMinimumReadsBackMinimum()
     Dim table As Table = Orders(Apply(Constants.TableActions.InstallMinimum))
@@ -50,6 +64,29 @@ Public Class ApplyTests
     Dim table As Table = Orders(Open(New Kernel()))
     Assert.Equal(Constants.TableStatuses.None, table.OldStatus)
     Assert.Equal("", table.HistoryName)
+  End Sub
+
+  <Fact>
+  Public Sub RemoveFromTableInOtherSchemaDropsItsDefaults()
+    Dim k As Kernel = Open(fixture.Seed(False, "USE Sales" & vbLf & "GO" & vbLf & "CREATE SCHEMA shop" & vbLf & "GO" & vbLf & _
+        "CREATE TABLE [shop].[Invoices] ([InvoiceId] int NOT NULL, [eyeLogCreatedOn] datetime NOT NULL CONSTRAINT [DF_Invoices_eyeLogCreatedOn] DEFAULT GETDATE())" & vbLf & "GO" & vbLf))
+    k.Tables.First(Function(t) t.Name = "Invoices").SetInstallAction(Constants.TableActions.Remove)
+    RunSaved(k)
+    Assert.Equal(Constants.TableStatuses.None, Open(New Kernel()).Tables.First(Function(t) t.Name = "Invoices").OldStatus)
+  End Sub
+
+  <Fact>
+  Public Sub LoggingInstalledUnderSchemaNamesKeepsThem()
+    Dim eyeLogSchema As String = "USE Sales" & vbLf & "GO" & vbLf & "CREATE SCHEMA eyeLog" & vbLf & "GO" & vbLf
+    Dim k As Kernel = Open(fixture.Seed(False, eyeLogSchema & "CREATE TABLE [eyeLog].[Sales_DATABASE_EVENTS] ([eyeLogId] int NOT NULL)" & vbLf & "GO" & vbLf))
+    k.Database.Events = DDL_EVENTS.DDL_TABLE_EVENTS
+    Assert.Contains("INSERT INTO [eyeLog].[Sales_DATABASE_EVENTS]", k.GetScript())
+    RunSaved(k)
+    Assert.Equal("eyeLog", Open(New Kernel()).Database.Schema)
+
+    k = Open(fixture.Seed(False, eyeLogSchema & "CREATE TABLE [eyeLog].[Orders] ([oldAmount] decimal(10,2) NULL, [newAmount] decimal(10,2) NULL)" & vbLf & "GO" & vbLf))
+    Orders(k).SetInstallAction(Constants.TableActions.InstallStandard)
+    Assert.Contains("INSERT INTO [eyeLog].[Orders]", k.GetScript())
   End Sub
 
   <Fact>

@@ -19,6 +19,22 @@ Public Class KernelTests
     Assert.Contains("Core Engine Version : 1.00 (Build 000)", Kernel.GetVersionInfo())
   End Sub
 
+  <Flags>
+  Private Enum TwoGroups
+    A = 1
+    B = 2
+    AB = 3
+    C = 4
+    D = 8
+    CD = 12
+  End Enum
+
+  <Fact>
+  Public Sub EventsTreeNeedsOneMemberHoldingAllOthers()
+    Assert.Equal("DDL_DATABASE_LEVEL_EVENTS", New Tools.EnumTree(GetType(DDL_EVENTS)).RootNode.Caption)
+    Assert.Throws(Of ArgumentException)(Function() New Tools.EnumTree(GetType(TwoGroups)))
+  End Sub
+
   <Fact>
   Public Sub MadeUpLicenseKeyIsRefusedAndEditionStaysPersonal()
     Dim k As New Kernel()

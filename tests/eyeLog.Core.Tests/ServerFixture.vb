@@ -16,9 +16,9 @@ Public Class ServerFixture
     Server.Start(300)
   End Sub
 
-  ''' <summary>Restores the shipped seed and the server version, and returns a kernel connected to it.</summary>
-  Public Function Seed(ByVal sql2000 As Boolean) As eyeLog.Core.Kernel
-    Server.Seed(File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "seed.sql")))
+  ''' <summary>Restores the shipped seed, then the given T-SQL, and the server version, and returns a kernel connected to it.</summary>
+  Public Function Seed(ByVal sql2000 As Boolean, Optional ByVal more As String = "") As eyeLog.Core.Kernel
+    Server.Seed(File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "seed.sql")) & more)
     Server.Version = If(sql2000, "8.00.2039", "9.00.1399.06")
     SqlConnection.ClearAllPools()
     Return New eyeLog.Core.Kernel()

@@ -314,7 +314,7 @@ Public Class Column
                         ' DF_<table>_<prefix><column> matches the one ToString builds, once the
                         ' prefix has been inserted.
                         Constants.AddScriptItem(script, String.Format( _
-                            "IF EXISTS (SELECT * FROM sysObjects WHERE xtype='D' AND id=OBJECT_ID('[DF_{1}_{2}{3}]')){4}ALTER TABLE [{0}].[{1}] DROP CONSTRAINT [DF_{1}_{2}{3}];", _
+                            "IF EXISTS (SELECT * FROM sysObjects WHERE xtype='D' AND id=OBJECT_ID('[{0}].[DF_{1}_{2}{3}]')){4}ALTER TABLE [{0}].[{1}] DROP CONSTRAINT [DF_{1}_{2}{3}];", _
                                 schema, tableName, prefixes(i), Me.mName, vbNewLine _
                         ))
                     Next

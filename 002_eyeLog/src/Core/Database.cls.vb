@@ -135,34 +135,38 @@ Public Class Database
         Dim cmdString As String = "SELECT C.name AS colName, T.name AS colType, C.length AS colLength, ISNULL(C.prec,0) AS colPrecision, C.xscale AS colScale FROM sysColumns C, sysTypes T WHERE C.xtype=T.xtype AND T.name NOT IN ('sysname', 'id', 'tid', 'empid') AND id = OBJECT_ID(@objectName) ORDER BY colName"
         pCommand.CommandText = cmdString
         pCommand.Parameters.AddWithValue("@objectName", String.Format("[{0}].[{1}].[{2}]", Me._parent.InitialCatalog, Me.mSchema, Me.mTable))
-        Dim pReader As System.Data.SqlClient.SqlDataReader = pCommand.ExecuteReader
-        Dim pColumn As eyeLog.Core.Column
-        Do While pReader.Read
-            For Each pColumn In Me.mSystemColumns
-                ' A system column found in the existing table is marked Installed and given no
-                ' action, so only missing columns get one.
-                If pColumn.Name = pReader.Item("colName") Then
-                    pColumn.OldStatus = Constants.ColumnStatuses.Installed
-                    pColumn.SetInstallAction(Constants.ColumnActions.None)
-                End If
-            Next
-        Loop
-        pReader.Close()
-        pConnection.Close()
+        Try
+            Dim pReader As System.Data.SqlClient.SqlDataReader = pCommand.ExecuteReader
+            Dim pColumn As eyeLog.Core.Column
+            Do While pReader.Read
+                For Each pColumn In Me.mSystemColumns
+                    ' A system column found in the existing table is marked Installed and given no
+                    ' action, so only missing columns get one.
+                    If pColumn.Name = pReader.Item("colName") Then
+                        pColumn.OldStatus = Constants.ColumnStatuses.Installed
+                        pColumn.SetInstallAction(Constants.ColumnActions.None)
+                    End If
+                Next
+            Loop
+            pReader.Close()
+        Finally
+            pConnection.Close()
+        End Try
     End Sub
 
     Public Sub GetScript(ByVal script As System.Collections.Generic.List(Of String))
         Dim pHeader As String = String.Format("--- Table: [{0}].[{1}{2}]", "eyeLog", Me._parent.InitialCatalog, "_DATABASE_EVENTS")
         ' The header is padded with dashes to 78 characters. With InitialCatalog "Sales" the
-        ' header is 43 characters, so 35 dashes follow. A catalog name longer than 40 characters
-        ' makes the count negative, and New String throws.
-        script.Add(String.Format("{0}{1}", pHeader, New String("-"c, 78 - pHeader.Length)))
-        ' GetScript always resets schema and table to the defaults, so a table read from an
-        ' existing row is scripted under the default names, not the ones read from that row.
-        Me.mSchema = IIf(Me._parent.UseSchema, "eyeLog", "dbo")
-        Me.mTable = IIf(Me._parent.UseSchema, _
-                        String.Format("{0}{1}", Me._parent.InitialCatalog, "_DATABASE_EVENTS"), _
-                        String.Format("{0}_{1}{2}", "eyeLog", Me._parent.InitialCatalog, "_DATABASE_EVENTS"))
+        ' header is 43 characters, so 35 dashes follow. A longer header gets none.
+        script.Add(String.Format("{0}{1}", pHeader, New String("-"c, Math.Max(0, 78 - pHeader.Length))))
+        ' A table not installed yet takes the default names of the current UseSchema; one read
+        ' from an existing row keeps the names it was installed under.
+        If Me.mOldStatus = Constants.DatabaseStatuses.None Then
+            Me.mSchema = IIf(Me._parent.UseSchema, "eyeLog", "dbo")
+            Me.mTable = IIf(Me._parent.UseSchema, _
+                            String.Format("{0}{1}", Me._parent.InitialCatalog, "_DATABASE_EVENTS"), _
+                            String.Format("{0}_{1}{2}", "eyeLog", Me._parent.InitialCatalog, "_DATABASE_EVENTS"))
+        End If
         Me.mTrigger = String.Format("{0}{1}{2}", "eyeLog_TRIGGER_", Me._parent.InitialCatalog, "_DATABASE_EVENTS")
         ' The trigger is always dropped first because it inserts into the table. It is recreated
         ' later only when the new status is Installed.
@@ -216,7 +220,7 @@ Public Class Database
             pBuffer.AppendFormat("{0}           ,@RawData.value('(/EVENT_INSTANCE/SchemaName)[1]', 'nvarchar(100)')", vbNewLine)
             pBuffer.AppendFormat("{0}           ,@RawData.value('(/EVENT_INSTANCE/ObjectName)[1]', 'nvarchar(100)')", vbNewLine)
             pBuffer.AppendFormat("{0}           ,@RawData.value('(/EVENT_INSTANCE/ObjectType)[1]', 'nvarchar(100)')", vbNewLine)
-            pBuffer.AppendFormat("{0}           ,@RawData.value('(/EVENT_INSTANCE/TSQLCommand/CommandText)[1]', 'nvarchar(100)')", vbNewLine)
+            pBuffer.AppendFormat("{0}           ,@RawData.value('(/EVENT_INSTANCE/TSQLCommand/CommandText)[1]', 'nvarchar(max)')", vbNewLine)
             ' The full event XML is stored as well, alongside the extracted fields.
             pBuffer.AppendFormat("{0}           ,@RawData)", vbNewLine)
             Constants.AddScriptItem(script, pBuffer.ToString)

@@ -179,27 +179,30 @@ Namespace Core
 
       RaiseEvent OnNotify(Me, New NotifyEventArgs("Retrieving server's version"))
       cmd.CommandText = "EXEC xp_msver ProductVersion"
-      Dim rs As SqlClient.SqlDataReader = cmd.ExecuteReader
-      If rs.Read Then
-        ' Only the first character of ProductVersion is checked. "8.x" maps to Sql2000 and "9.x"
-        ' to Sql2005, while "10.x" starts with "1" and is rejected.
-        Select Case rs("Character_Value").ToString.Substring(0, 1)
-          Case "8"
-            mVersion = SqlVersion.Sql2000
-            mUseSchema = False
-          Case "9"
-            mVersion = SqlVersion.Sql2005
-            ' This sets the field directly, bypassing the UseSchema setter checks. Schemas default
-            ' to on for Sql2005 except in Personal edition.
-            mUseSchema = CBool(IIf(_edition = Editions.Personal, False, True))
-          Case Else
-            Throw New InvalidOperationException(String.Format("The version of the local Data Source [{0}] is not supported by eyeLog.", _csb.DataSource))
-        End Select
-      Else
-        Throw New InvalidOperationException(String.Format("The version of the local Data Source [{0}] could not be found.", _csb.DataSource))
-      End If
-      cmd.Connection = Nothing
-      dbc.Close()
+      Try
+        Dim rs As SqlClient.SqlDataReader = cmd.ExecuteReader
+        If rs.Read Then
+          ' Only the first character of ProductVersion is checked. "8.x" maps to Sql2000 and "9.x"
+          ' to Sql2005, while "10.x" starts with "1" and is rejected.
+          Select Case rs("Character_Value").ToString.Substring(0, 1)
+            Case "8"
+              mVersion = SqlVersion.Sql2000
+              mUseSchema = False
+            Case "9"
+              mVersion = SqlVersion.Sql2005
+              ' This sets the field directly, bypassing the UseSchema setter checks. Schemas default
+              ' to on for Sql2005 except in Personal edition.
+              mUseSchema = CBool(IIf(_edition = Editions.Personal, False, True))
+            Case Else
+              Throw New InvalidOperationException(String.Format("The version of the local Data Source [{0}] is not supported by eyeLog.", _csb.DataSource))
+          End Select
+        Else
+          Throw New InvalidOperationException(String.Format("The version of the local Data Source [{0}] could not be found.", _csb.DataSource))
+        End If
+      Finally
+        cmd.Connection = Nothing
+        dbc.Close()
+      End Try
 
       GetDatabases()
     End Sub
@@ -437,10 +440,11 @@ Namespace Core
         AddScriptItem(script, String.Format("GO{0}", vbCrLf))
       End If
       GenerateScript(script)
-      ' The schema is dropped after all table changes, and only if it existed before and no table
-      ' still needs Standard logging.
+      ' The schema is dropped after all table changes, and only if it existed before, no table
+      ' still needs Standard logging and the database-level table does not stay in it.
       If mVersion <> SqlVersion.Sql2000 AndAlso mSchemaFound AndAlso _
-          (Me.NewStatus And TableStatuses.Standard) <> TableStatuses.Standard Then
+          (Me.NewStatus And TableStatuses.Standard) <> TableStatuses.Standard AndAlso _
+          Not (mDatabase.NewStatus = DatabaseStatuses.Installed AndAlso mDatabase.Schema = "eyeLog") Then
         AddScriptItem(script, String.Format("IF EXISTS (SELECT * FROM sys.schemas WHERE schema_id = SCHEMA_ID('{1}'))", vbCrLf, "eyeLog"))
         AddScriptItem(script, String.Format("DROP SCHEMA {1};", vbCrLf, "eyeLog"))
         AddScriptItem(script, String.Format("GO{0}", vbCrLf))
@@ -504,7 +508,8 @@ Namespace Core
         Next
         RaiseEvent OnPostProcess(Me, New ProgressEventArgs("Finalizing script"))
         If mVersion <> SqlVersion.Sql2000 AndAlso mSchemaFound AndAlso _
-            (Me.NewStatus And TableStatuses.Standard) <> TableStatuses.Standard Then
+            (Me.NewStatus And TableStatuses.Standard) <> TableStatuses.Standard AndAlso _
+            Not (mDatabase.NewStatus = DatabaseStatuses.Installed AndAlso mDatabase.Schema = "eyeLog") Then
           cmd.CommandText = String.Format("{0}IF EXISTS (SELECT * FROM sys.schemas WHERE schema_id = SCHEMA_ID('{1}')) DROP SCHEMA {1}", _
               vbCrLf, "eyeLog")
           cmd.ExecuteNonQuery()
@@ -515,6 +520,8 @@ Namespace Core
         MsgBox(ex.ToString, MsgBoxStyle.Critical, "eyeLog")
         RaiseEvent OnNotify(Me, New NotifyEventArgs("Script has not been committed"))
         tx.Rollback()
+      Finally
+        dbc.Close()
       End Try
     End Sub
 

@@ -307,7 +307,7 @@ Public Class Table
         Dim C As Column
 
         Header = String.Format("--- Table: [{0}].[{1}]", mSchema, mName)
-        script.Add(String.Format("{0}{1}", Header, New String("-"c, 78 - Header.Length)))
+        script.Add(String.Format("{0}{1}", Header, New String("-"c, Math.Max(0, 78 - Header.Length))))
 
         ' --- Installing or removing the GuidKey column
         C = mSystemColumns("eyeLogGuidKey")
@@ -386,7 +386,11 @@ Public Class Table
         Dim Triggers As New StringBuilder
         Dim UserColumnsNew As New StringBuilder
 
-        If _parent.UseSchema Then
+        ' A history table that is kept stays under the names it was installed under.
+        If Not _HistoryName Is Nothing AndAlso _HistoryName.Length > 0 Then
+            ViewSchemaHistory = _HistorySchema
+            ViewNameHistory = _HistoryName
+        ElseIf _parent.UseSchema Then
             ViewSchemaHistory = "eyeLog"
             ViewNameHistory = mName
         Else

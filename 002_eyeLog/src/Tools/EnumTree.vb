@@ -96,12 +96,11 @@ Public Class EnumTree
       End If
     End While
 
-    ' With more than one parentless member, mRoot stays Nothing and both Value and ParseValue fail
-    ' on it.
+    ' With more than one parentless member the enum has no single root, and no tree is built.
     If nMaxBitIndex = 1 Then
       mRoot = node2
     Else
-      Diagnostics.Debugger.Break()
+      Throw New ArgumentException(String.Format("The enum {0} has no member that holds all the others.", mEnumType.Name), "enumType")
     End If
 
   End Sub
