@@ -152,18 +152,24 @@ namespace eyeLog
                     else
                     {
                         this.Cursor = Cursors.WaitCursor;
-                        engine.SetDatabase(cbInitialCatalog.Text);
-                        myDatabase.Text = engine.InitialCatalog;
-                        myServer.Text = engine.DataSource;
-                        // Resetting to null first makes the binding source drop the old list and
-                        // re-read columns, so a new database's tables show even if engine.Tables
-                        // is the same list instance. The grid lets go meanwhile: under Mono it would
-                        // otherwise move its current row through the emptied list and throw.
-                        myGrid.DataSource = null;
-                        mySource.DataSource = null;
-                        mySource.DataSource = engine.Tables;
-                        myGrid.DataSource = mySource;
-                        this.Cursor = Cursors.Default;
+                        try
+                        {
+                            engine.SetDatabase(cbInitialCatalog.Text);
+                            myDatabase.Text = engine.InitialCatalog;
+                            myServer.Text = engine.DataSource;
+                            // Resetting to null first makes the binding source drop the old list and
+                            // re-read columns, so a new database's tables show even if engine.Tables
+                            // is the same list instance. The grid lets go meanwhile: under Mono it would
+                            // otherwise move its current row through the emptied list and throw.
+                            myGrid.DataSource = null;
+                            mySource.DataSource = null;
+                            mySource.DataSource = engine.Tables;
+                            myGrid.DataSource = mySource;
+                        }
+                        finally
+                        {
+                            this.Cursor = Cursors.Default;
+                        }
                     }
                     // On version 2000 the database-events page is skipped forward, and the tables
                     // page goes straight back to the connection page below, so the two redirects
@@ -205,7 +211,10 @@ namespace eyeLog
                         chkUseSchema.Checked = false;
                     }
                     else
+                    {
+                        chkUseSchema.Enabled = true;
                         chkUseSchema.Checked = engine.UseSchema;
+                    }
                     lblDatabase.Text = cbInitialCatalog.Text;
                     break;
                 case "pageSummary":
@@ -226,13 +235,14 @@ namespace eyeLog
                             engine.InitialCatalog, DateTime.Now.ToString("yyyyMMddhhmmss"));
                         if (myDialog.ShowDialog() == DialogResult.OK)
                         {
-                            Stream fs = myDialog.OpenFile();
-                            // UTF8Encoding(true) only enables GetPreamble; GetBytes does not add a
-                            // byte-order mark, so the file has none.
-                            byte[] buffer = new UTF8Encoding(true).GetBytes(script);
-                            fs.Write(buffer, 0, buffer.Length);
-                            fs.Flush();
-                            fs.Close();
+                            using (Stream fs = myDialog.OpenFile())
+                            {
+                                // UTF8Encoding(true) only enables GetPreamble; GetBytes does not add a
+                                // byte-order mark, so the file has none.
+                                byte[] buffer = new UTF8Encoding(true).GetBytes(script);
+                                fs.Write(buffer, 0, buffer.Length);
+                                fs.Flush();
+                            }
                             DialogResult result = MessageBox.Show("Would you like to open this file?", Application.ProductName,
                                 MessageBoxButtons.YesNo, MessageBoxIcon.Question);
                             if (result == DialogResult.Yes)
@@ -248,8 +258,8 @@ namespace eyeLog
 
         private void myWizard_Help(object sender, EventArgs e)
         {
-            RegisterDialog dialog = new RegisterDialog();
-            dialog.ShowDialog();
+            using (RegisterDialog dialog = new RegisterDialog())
+                dialog.ShowDialog();
         }
 
         #endregion
