@@ -336,11 +336,11 @@ Public Class Column
             IIf(Me._IsSystemColumn, IIf((Me._DefaultValue & "").Length > 0, "NOT NULL", "NULL"), "NULL"), _
             IIf((Me._DefaultValue & "").Length > 0, String.Format("CONSTRAINT [DF_{0}_{1}] DEFAULT {2}", _parent.Name, Me.mName, Me._DefaultValue), Nothing))
     End Function
-    Public Function ToString2() As String
+    Public Function ToHistoryString() As String
         Return String.Format("[{0}] {1} {2} {3}", Me.mName, _
             String.Format(Sql.Convert.TypeMask(Me.mType), Me.mType, Me.mLength, IIf(Me.mLength = -1, "MAX", Me.Precision), Me.mPrecision, Me.mScale), _
             IIf(Me._IsSystemColumn, IIf((Me._DefaultValue & "").Length > 0, "NOT NULL", "NULL"), "NULL"), _
-            IIf((Me._DefaultValue & "").Length > 0, String.Format("CONSTRAINT [DF_{0}_{1}_{2}] DEFAULT {3}", "eyeLog", _parent.Name, Me.mName, Me._DefaultValue), Nothing))
+            IIf((Me._DefaultValue & "").Length > 0, String.Format("CONSTRAINT [DF_{0}_{1}_{2}] DEFAULT {3}", Constants.PFX_SCHEMA, _parent.Name, Me.mName, Me._DefaultValue), Nothing))
     End Function
 End Class
 End Namespace

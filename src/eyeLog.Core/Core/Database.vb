@@ -104,10 +104,10 @@ Public Class Database
         ' [dbo].[eyeLog_Sales_DATABASE_EVENTS] otherwise.
         If row Is Nothing Then
             Me.mOldStatus = Constants.DatabaseStatuses.None
-            Me.mSchema = IIf(Me._parent.UseSchema, "eyeLog", "dbo")
+            Me.mSchema = IIf(Me._parent.UseSchema, Constants.PFX_SCHEMA, "dbo")
             Me.mTable = IIf(Me._parent.UseSchema, _
-                            String.Format("{0}{1}", Me._parent.InitialCatalog, "_DATABASE_EVENTS"), _
-                            String.Format("{0}_{1}{2}", "eyeLog", Me._parent.InitialCatalog, "_DATABASE_EVENTS"))
+                            String.Format("{0}{1}", Me._parent.InitialCatalog, Constants.SFX_TRIGGER_DDL), _
+                            String.Format("{0}_{1}{2}", Constants.PFX_SCHEMA, Me._parent.InitialCatalog, Constants.SFX_TRIGGER_DDL))
         Else
             Me.mOldStatus = Constants.DatabaseStatuses.Installed
             Me.mSchema = CStr(row.Item("tblSchema"))
@@ -117,18 +117,18 @@ Public Class Database
         Dim pConnection As System.Data.SqlClient.SqlConnection = eyeLog.Sql.Access.Connection(Me._parent.ConnectionString)
         Dim pCommand As System.Data.SqlClient.SqlCommand = pConnection.CreateCommand
         ' These names must match the INSERT column list written by GetScriptTrigger.
-        mSystemColumns.Add(New Column(Me, "eyeLogEventType", "varchar", 128, 128, 0, Nothing, False))
-        mSystemColumns.Add(New Column(Me, "eyeLogPostTime", "datetime", 0, 0, 0, Nothing, False))
-        mSystemColumns.Add(New Column(Me, "eyeLogSPID", "int", 0, 0, 0, Nothing, False))
-        mSystemColumns.Add(New Column(Me, "eyeLogServerName", "varchar", 128, 128, 0, Nothing, False))
-        mSystemColumns.Add(New Column(Me, "eyeLogLoginName", "varchar", 128, 128, 0, Nothing, False))
-        mSystemColumns.Add(New Column(Me, "eyeLogUserName", "varchar", 128, 128, 0, Nothing, False))
-        mSystemColumns.Add(New Column(Me, "eyeLogDatabaseName", "varchar", 128, 128, 0, Nothing, False))
-        mSystemColumns.Add(New Column(Me, "eyeLogSchemaName", "varchar", 128, 128, 0, Nothing, False))
-        mSystemColumns.Add(New Column(Me, "eyeLogObjectName", "varchar", 128, 128, 0, Nothing, False))
-        mSystemColumns.Add(New Column(Me, "eyeLogObjectType", "varchar", 128, 128, 0, Nothing, False))
-        mSystemColumns.Add(New Column(Me, "eyeLogCommandText", "varchar", -1, 0, 0, Nothing, False))
-        mSystemColumns.Add(New Column(Me, "eyeLogRawData", "xml", 0, 0, 0, Nothing, False))
+        mSystemColumns.Add(New Column(Me, Constants.COL_EVENT_TYPE, "varchar", 128, 128, 0, Nothing, False))
+        mSystemColumns.Add(New Column(Me, Constants.COL_POST_TIME, "datetime", 0, 0, 0, Nothing, False))
+        mSystemColumns.Add(New Column(Me, Constants.COL_SPID, "int", 0, 0, 0, Nothing, False))
+        mSystemColumns.Add(New Column(Me, Constants.COL_SERVER_NAME, "varchar", 128, 128, 0, Nothing, False))
+        mSystemColumns.Add(New Column(Me, Constants.COL_LOGIN_NAME, "varchar", 128, 128, 0, Nothing, False))
+        mSystemColumns.Add(New Column(Me, Constants.COL_USER_NAME, "varchar", 128, 128, 0, Nothing, False))
+        mSystemColumns.Add(New Column(Me, Constants.COL_DATABASE_NAME, "varchar", 128, 128, 0, Nothing, False))
+        mSystemColumns.Add(New Column(Me, Constants.COL_SCHEMA_NAME, "varchar", 128, 128, 0, Nothing, False))
+        mSystemColumns.Add(New Column(Me, Constants.COL_OBJECT_NAME, "varchar", 128, 128, 0, Nothing, False))
+        mSystemColumns.Add(New Column(Me, Constants.COL_OBJECT_TYPE, "varchar", 128, 128, 0, Nothing, False))
+        mSystemColumns.Add(New Column(Me, Constants.COL_COMMAND_TEXT, "varchar", -1, 0, 0, Nothing, False))
+        mSystemColumns.Add(New Column(Me, Constants.COL_RAW_DATA, "xml", 0, 0, 0, Nothing, False))
         ' The alias types are excluded so that each column joins to a single type row by xtype. If
         ' the table does not exist, OBJECT_ID returns NULL, no rows come back and every system
         ' column keeps its constructed state.
@@ -155,19 +155,19 @@ Public Class Database
     End Sub
 
     Public Sub GetScript(ByVal script As System.Collections.Generic.List(Of String))
-        Dim pHeader As String = String.Format("--- Table: [{0}].[{1}{2}]", "eyeLog", Me._parent.InitialCatalog, "_DATABASE_EVENTS")
+        Dim pHeader As String = String.Format("--- Table: [{0}].[{1}{2}]", Constants.PFX_SCHEMA, Me._parent.InitialCatalog, Constants.SFX_TRIGGER_DDL)
         ' The header is padded with dashes to 78 characters. With InitialCatalog "Sales" the
         ' header is 43 characters, so 35 dashes follow. A longer header gets none.
         script.Add(String.Format("{0}{1}", pHeader, New String("-"c, Math.Max(0, 78 - pHeader.Length))))
         ' A table not installed yet takes the default names of the current UseSchema; one read
         ' from an existing row keeps the names it was installed under.
         If Me.mOldStatus = Constants.DatabaseStatuses.None Then
-            Me.mSchema = IIf(Me._parent.UseSchema, "eyeLog", "dbo")
+            Me.mSchema = IIf(Me._parent.UseSchema, Constants.PFX_SCHEMA, "dbo")
             Me.mTable = IIf(Me._parent.UseSchema, _
-                            String.Format("{0}{1}", Me._parent.InitialCatalog, "_DATABASE_EVENTS"), _
-                            String.Format("{0}_{1}{2}", "eyeLog", Me._parent.InitialCatalog, "_DATABASE_EVENTS"))
+                            String.Format("{0}{1}", Me._parent.InitialCatalog, Constants.SFX_TRIGGER_DDL), _
+                            String.Format("{0}_{1}{2}", Constants.PFX_SCHEMA, Me._parent.InitialCatalog, Constants.SFX_TRIGGER_DDL))
         End If
-        Me.mTrigger = String.Format("{0}{1}{2}", "eyeLog_TRIGGER_", Me._parent.InitialCatalog, "_DATABASE_EVENTS")
+        Me.mTrigger = String.Format("{0}{1}{2}", Constants.PFX_TRIGGER_DDL, Me._parent.InitialCatalog, Constants.SFX_TRIGGER_DDL)
         ' The trigger is always dropped first because it inserts into the table. It is recreated
         ' later only when the new status is Installed.
         Constants.AddScriptItem(script, Constants.GetScriptDropObject(Me.mSchema, Me.mTrigger, Constants.ObjectTypes.DdlTrigger))
@@ -184,7 +184,6 @@ Public Class Database
         If (Me.mNewStatus And Constants.DatabaseStatuses.Installed) = Constants.DatabaseStatuses.Installed Then
             Dim pEnumTree As New eyeLog.Tools.EnumTree(GetType(DDL_EVENTS))
             Dim pList As List(Of String) = pEnumTree.ParseValue(CULng(Me.mEvents))
-            pBuffer = New System.Text.StringBuilder
             pBuffer.AppendFormat("{0}CREATE TRIGGER [{1}] ON DATABASE FOR", vbNewLine, Me.mTrigger)
             For Each pItem As String In pList
                 pBuffer.AppendFormat("{0}   {1},", vbNewLine, pItem)
@@ -197,18 +196,18 @@ Public Class Database
             pBuffer.AppendFormat("{0}SET @RawData = EVENTDATA()", vbNewLine)
             pBuffer.AppendFormat("{0}", vbNewLine)
             pBuffer.AppendFormat("{0}INSERT INTO [{1}].[{2}]", vbNewLine, Me.mSchema, Me.mTable)
-            pBuffer.AppendFormat("{0}           ([{1}]", vbNewLine, "eyeLogEventType")
-            pBuffer.AppendFormat("{0}           ,[{1}]", vbNewLine, "eyeLogPostTime")
-            pBuffer.AppendFormat("{0}           ,[{1}]", vbNewLine, "eyeLogSPID")
-            pBuffer.AppendFormat("{0}           ,[{1}]", vbNewLine, "eyeLogServerName")
-            pBuffer.AppendFormat("{0}           ,[{1}]", vbNewLine, "eyeLogLoginName")
-            pBuffer.AppendFormat("{0}           ,[{1}]", vbNewLine, "eyeLogUserName")
-            pBuffer.AppendFormat("{0}           ,[{1}]", vbNewLine, "eyeLogDatabaseName")
-            pBuffer.AppendFormat("{0}           ,[{1}]", vbNewLine, "eyeLogSchemaName")
-            pBuffer.AppendFormat("{0}           ,[{1}]", vbNewLine, "eyeLogObjectName")
-            pBuffer.AppendFormat("{0}           ,[{1}]", vbNewLine, "eyeLogObjectType")
-            pBuffer.AppendFormat("{0}           ,[{1}]", vbNewLine, "eyeLogCommandText")
-            pBuffer.AppendFormat("{0}           ,[{1}])", vbNewLine, "eyeLogRawData")
+            pBuffer.AppendFormat("{0}           ([{1}]", vbNewLine, Constants.COL_EVENT_TYPE)
+            pBuffer.AppendFormat("{0}           ,[{1}]", vbNewLine, Constants.COL_POST_TIME)
+            pBuffer.AppendFormat("{0}           ,[{1}]", vbNewLine, Constants.COL_SPID)
+            pBuffer.AppendFormat("{0}           ,[{1}]", vbNewLine, Constants.COL_SERVER_NAME)
+            pBuffer.AppendFormat("{0}           ,[{1}]", vbNewLine, Constants.COL_LOGIN_NAME)
+            pBuffer.AppendFormat("{0}           ,[{1}]", vbNewLine, Constants.COL_USER_NAME)
+            pBuffer.AppendFormat("{0}           ,[{1}]", vbNewLine, Constants.COL_DATABASE_NAME)
+            pBuffer.AppendFormat("{0}           ,[{1}]", vbNewLine, Constants.COL_SCHEMA_NAME)
+            pBuffer.AppendFormat("{0}           ,[{1}]", vbNewLine, Constants.COL_OBJECT_NAME)
+            pBuffer.AppendFormat("{0}           ,[{1}]", vbNewLine, Constants.COL_OBJECT_TYPE)
+            pBuffer.AppendFormat("{0}           ,[{1}]", vbNewLine, Constants.COL_COMMAND_TEXT)
+            pBuffer.AppendFormat("{0}           ,[{1}])", vbNewLine, Constants.COL_RAW_DATA)
             pBuffer.AppendFormat("{0}       VALUES", vbNewLine)
             pBuffer.AppendFormat("{0}           (@RawData.value('(/EVENT_INSTANCE/EventType)[1]', 'nvarchar(100)')", vbNewLine)
             pBuffer.AppendFormat("{0}           ,@RawData.value('(/EVENT_INSTANCE/PostTime)[1]', 'nvarchar(100)')", vbNewLine)
@@ -235,17 +234,17 @@ Public Class Database
 
     Private Sub GetScriptTable(ByVal script As System.Collections.Generic.List(Of String))
         Dim pBuffer As New System.Text.StringBuilder
-        Dim pColumn As New Column(Me, "eyeLogUpdatedAs", "char", 1, 0, 0, "'I'", True)
+        Dim pColumn As Column
         If (Me.mNewStatus And Constants.DatabaseStatuses.Installed) <> Constants.DatabaseStatuses.Installed Then
             pBuffer.AppendLine(Constants.GetScriptDropObject(Me.mSchema, Me.mTable, Constants.ObjectTypes.Table))
             ' When UseSchema is set, this second drop matches the name the table has without a
             ' schema.
-            pBuffer.AppendLine(Constants.GetScriptDropObject("dbo", String.Format("{0}_{1}", "eyeLog", Me.mTable), Constants.ObjectTypes.Table))
+            pBuffer.AppendLine(Constants.GetScriptDropObject("dbo", String.Format("{0}_{1}", Constants.PFX_SCHEMA, Me.mTable), Constants.ObjectTypes.Table))
         Else
             pBuffer.AppendFormat("{0}CREATE TABLE [{1}].[{2}] (", vbNewLine, Me.mSchema, Me.mTable)
             ' The identity key is not among the system columns and is filled by the server, so the
             ' trigger's INSERT leaves it out.
-            pBuffer.AppendFormat("{0}   [{1}] int IDENTITY(1,1) NOT NULL PRIMARY KEY,", vbNewLine, "eyeLogId")
+            pBuffer.AppendFormat("{0}   [{1}] int IDENTITY(1,1) NOT NULL PRIMARY KEY,", vbNewLine, Constants.COL_ID)
             For Each pColumn In Me.mSystemColumns
                 ' Every system column is set to Install here, whatever the constructor found,
                 ' because the table is created as a whole.

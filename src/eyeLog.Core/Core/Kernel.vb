@@ -123,7 +123,6 @@ Namespace Core
       Dim v As Version = Assembly.GetExecutingAssembly().GetName().Version
       ' Revision is passed but not formatted. For example, 2.5.17 prints "2.05 (Build 017)".
       sb.AppendLine(String.Format("Core Engine Version : {0}.{1:D2} (Build {2:D3})", v.Major, v.Minor, v.Build, v.Revision))
-      v = Nothing
       With My.Application.Info
         sb.AppendLine(String.Format("Application Version : {0}.{1:D2} (Build {2:D3})", .Version.Major, .Version.Minor, .Version.Build, .Version.Revision))
       End With
@@ -231,7 +230,7 @@ Namespace Core
         Dim cmd As SqlClient.SqlCommand = dbc.CreateCommand
         ' ISNULL turns a missing schema into 0, so any nonzero id means the eyeLog schema exists.
         ' On Sql2000 mSchemaFound keeps its earlier value.
-        cmd.CommandText = String.Format("SELECT ISNULL(SCHEMA_ID('{0}'),0)", "eyeLog")
+        cmd.CommandText = String.Format("SELECT ISNULL(SCHEMA_ID('{0}'),0)", PFX_SCHEMA)
         mSchemaFound = (cmd.ExecuteScalar <> 0)
       End If
 
@@ -242,7 +241,7 @@ Namespace Core
             "FROM sysObjects O WHERE xtype='U' AND name LIKE '%' + @catalog + '{1}'" & _
             "ORDER BY tblSchema,tblName", _
           IIf(mVersion = SqlVersion.Sql2005, "SCHEMA_NAME(uid)", "USER_NAME(uid)"), _
-          "_DATABASE_EVENTS")
+          SFX_TRIGGER_DDL)
         With New SqlClient.SqlDataAdapter(q, dbc)
           .SelectCommand.Parameters.AddWithValue("@catalog", _csb.InitialCatalog)
           .Fill(dt)
@@ -274,7 +273,7 @@ Namespace Core
           "FROM sysObjects O WHERE xtype='U' AND (name NOT LIKE '{1}%') AND ({2}_NAME(uid) NOT LIKE '{1}') " & _
           "ORDER BY tblSchema,tblName", _
         IIf(mVersion = SqlVersion.Sql2005, "SCHEMA_NAME(uid)", "USER_NAME(uid)"), _
-        "eyeLog", IIf(mVersion = SqlVersion.Sql2005, "SCHEMA", "USER"))
+        PFX_SCHEMA, IIf(mVersion = SqlVersion.Sql2005, "SCHEMA", "USER"))
       With New SqlClient.SqlDataAdapter(q, dbc)
         .Fill(dt)
 
@@ -286,7 +285,7 @@ Namespace Core
           ' rather than mTables.Count.
           RaiseEvent OnProcess(Me, New ProgressEventArgs(i, _
               String.Format("Retrieving table structure for table '{0}'", dr("tblName"))))
-          If Not dr("tblName").ToString.StartsWith("eyeLog") Then
+          If Not dr("tblName").ToString.StartsWith(PFX_SCHEMA) Then
             Dim t As Table = New Table(Me, dr)
             mTables.Add(t)
           End If
@@ -373,7 +372,7 @@ Namespace Core
       For i As Integer = 0 To line.Length Step p
         script.Add(String.Format(" * {0}{1} *", _
             line.Substring(i, CInt(IIf(p + i > line.Length, line.Length Mod p, p))), _
-            Space(CInt(73 - IIf(p + i > line.Length, line.Length Mod p, p)))))
+            Space(CInt(p - IIf(p + i > line.Length, line.Length Mod p, p)))))
       Next
     End Sub
 
@@ -418,7 +417,6 @@ Namespace Core
       AddCommentLine(script, New String("-"c, 73))
       Dim v As Version = Assembly.GetExecutingAssembly().GetName().Version
       AddCommentLine(script, String.Format("Core Engine Version : {0}.{1:D2} (Build {2:D1} rev. {3:D3})", v.Major, v.Minor, v.Build, v.Revision))
-      v = Nothing
       With My.Application.Info
         AddCommentLine(script, String.Format("Application Version : {0}.{1:D2} (Build {2:D1} rev. {3:D3})", .Version.Major, .Version.Minor, .Version.Build, .Version.Revision))
         If _edition And (Editions.Personal Or Editions.Standard Or Editions.Professional) Then
@@ -436,7 +434,7 @@ Namespace Core
       ' becomes Installed.
       If mVersion = SqlVersion.Sql2005 AndAlso Not mSchemaFound AndAlso _
           ((Me.NewStatus And TableStatuses.Standard) = TableStatuses.Standard OrElse mDatabase.NewStatus = DatabaseStatuses.Installed) Then
-        AddScriptItem(script, String.Format("CREATE SCHEMA {1};", vbCrLf, "eyeLog"))
+        AddScriptItem(script, String.Format("CREATE SCHEMA {1};", vbCrLf, PFX_SCHEMA))
         AddScriptItem(script, String.Format("GO{0}", vbCrLf))
       End If
       GenerateScript(script)
@@ -444,9 +442,9 @@ Namespace Core
       ' still needs Standard logging and the database-level table does not stay in it.
       If mVersion <> SqlVersion.Sql2000 AndAlso mSchemaFound AndAlso _
           (Me.NewStatus And TableStatuses.Standard) <> TableStatuses.Standard AndAlso _
-          Not (mDatabase.NewStatus = DatabaseStatuses.Installed AndAlso mDatabase.Schema = "eyeLog") Then
-        AddScriptItem(script, String.Format("IF EXISTS (SELECT * FROM sys.schemas WHERE schema_id = SCHEMA_ID('{1}'))", vbCrLf, "eyeLog"))
-        AddScriptItem(script, String.Format("DROP SCHEMA {1};", vbCrLf, "eyeLog"))
+          Not (mDatabase.NewStatus = DatabaseStatuses.Installed AndAlso mDatabase.Schema = PFX_SCHEMA) Then
+        AddScriptItem(script, String.Format("IF EXISTS (SELECT * FROM sys.schemas WHERE schema_id = SCHEMA_ID('{1}'))", vbCrLf, PFX_SCHEMA))
+        AddScriptItem(script, String.Format("DROP SCHEMA {1};", vbCrLf, PFX_SCHEMA))
         AddScriptItem(script, String.Format("GO{0}", vbCrLf))
       End If
       For Each l As String In script
@@ -457,7 +455,6 @@ Namespace Core
 
     Private Sub GenerateScript(ByVal script As List(Of String))
       Dim i As Integer
-      Dim sb As StringBuilder = New StringBuilder
       RaiseEvent OnPreProcess(Me, New ProgressEventArgs(1, "Scripting database-level logging"))
       RaiseEvent OnProcess(Me, New ProgressEventArgs(i, "Scripting changes on database"))
       If mDatabase IsNot Nothing Then mDatabase.GetScript(script)
@@ -471,9 +468,6 @@ Namespace Core
         t.GetScript(script)
       Next
       RaiseEvent OnPostProcess(Me, New ProgressEventArgs("Table-level changes scripted"))
-      For Each l As String In script
-        sb.AppendLine(l)
-      Next
     End Sub
 
     Public Sub RunScript()
@@ -509,9 +503,9 @@ Namespace Core
         RaiseEvent OnPostProcess(Me, New ProgressEventArgs("Finalizing script"))
         If mVersion <> SqlVersion.Sql2000 AndAlso mSchemaFound AndAlso _
             (Me.NewStatus And TableStatuses.Standard) <> TableStatuses.Standard AndAlso _
-            Not (mDatabase.NewStatus = DatabaseStatuses.Installed AndAlso mDatabase.Schema = "eyeLog") Then
+            Not (mDatabase.NewStatus = DatabaseStatuses.Installed AndAlso mDatabase.Schema = PFX_SCHEMA) Then
           cmd.CommandText = String.Format("{0}IF EXISTS (SELECT * FROM sys.schemas WHERE schema_id = SCHEMA_ID('{1}')) DROP SCHEMA {1}", _
-              vbCrLf, "eyeLog")
+              vbCrLf, PFX_SCHEMA)
           cmd.ExecuteNonQuery()
         End If
         tx.Commit()

@@ -42,16 +42,16 @@ Public Class Table
         Command = cnn.CreateCommand
 
         ' --- Preconfiguring system columns
-        mSystemColumns.Add("eyeLogGuidKey", New Column(Me, "eyeLogGuidKey", "uniqueidentifier", 0, 0, 0, "NEWID()", False))
-        mSystemColumns.Add("eyeLogCreatedOn", New Column(Me, "eyeLogCreatedOn", "datetime", 0, 0, 0, "GETDATE()", False))
-        mSystemColumns.Add("eyeLogCreatedByUser", New Column(Me, "eyeLogCreatedByUser", "varchar", 50, 50, 0, "SUSER_SNAME()", False))
-        mSystemColumns.Add("eyeLogCreatedByApplication", New Column(Me, "eyeLogCreatedByApplication", "varchar", 50, 50, 0, "'?'", False))
-        mSystemColumns.Add("eyeLogCreatedByMachine", New Column(Me, "eyeLogCreatedByMachine", "varchar", 50, 50, 0, "HOST_NAME()", False))
-        mSystemColumns.Add("eyeLogUpdatedOn", New Column(Me, "eyeLogUpdatedOn", "datetime", 0, 0, 0, "GETDATE()", True))
-        mSystemColumns.Add("eyeLogUpdatedByUser", New Column(Me, "eyeLogUpdatedByUser", "varchar", 50, 50, 0, "SUSER_SNAME()", True))
-        mSystemColumns.Add("eyeLogUpdatedByApplication", New Column(Me, "eyeLogUpdatedByApplication", "varchar", 50, 50, 0, "'?'", True))
-        mSystemColumns.Add("eyeLogUpdatedByMachine", New Column(Me, "eyeLogUpdatedByMachine", "varchar", 50, 50, 0, "HOST_NAME()", True))
-        mSystemColumns.Add("eyeLogUpdatedAs", New Column(Me, "eyeLogUpdatedAs", "char", 1, 1, 0, "'C'", True))
+        mSystemColumns.Add(COL_KEY, New Column(Me, COL_KEY, "uniqueidentifier", 0, 0, 0, "NEWID()", False))
+        mSystemColumns.Add(COL_CREATED_ON, New Column(Me, COL_CREATED_ON, "datetime", 0, 0, 0, "GETDATE()", False))
+        mSystemColumns.Add(COL_CREATED_BY_USER, New Column(Me, COL_CREATED_BY_USER, "varchar", 50, 50, 0, "SUSER_SNAME()", False))
+        mSystemColumns.Add(COL_CREATED_BY_APPLICATION, New Column(Me, COL_CREATED_BY_APPLICATION, "varchar", 50, 50, 0, "'?'", False))
+        mSystemColumns.Add(COL_CREATED_BY_MACHINE, New Column(Me, COL_CREATED_BY_MACHINE, "varchar", 50, 50, 0, "HOST_NAME()", False))
+        mSystemColumns.Add(COL_UPDATED_ON, New Column(Me, COL_UPDATED_ON, "datetime", 0, 0, 0, "GETDATE()", True))
+        mSystemColumns.Add(COL_UPDATED_BY_USER, New Column(Me, COL_UPDATED_BY_USER, "varchar", 50, 50, 0, "SUSER_SNAME()", True))
+        mSystemColumns.Add(COL_UPDATED_BY_APPLICATION, New Column(Me, COL_UPDATED_BY_APPLICATION, "varchar", 50, 50, 0, "'?'", True))
+        mSystemColumns.Add(COL_UPDATED_BY_MACHINE, New Column(Me, COL_UPDATED_BY_MACHINE, "varchar", 50, 50, 0, "HOST_NAME()", True))
+        mSystemColumns.Add(COL_UPDATED_AS, New Column(Me, COL_UPDATED_AS, "char", 1, 1, 0, "'C'", True))
 
         ' --- Reading the table structure
         Script = "SELECT C.name AS colName, T.name AS colType, C.length AS colLength, ISNULL(C.prec,0) AS colPrecision, C.xscale AS colScale FROM sysColumns C, sysTypes T WHERE C.xtype=T.xtype AND T.name NOT IN ('sysname', 'id', 'tid', 'empid') AND id = OBJECT_ID(@objectName) ORDER BY colName"
@@ -60,7 +60,7 @@ Public Class Table
         R = Command.ExecuteReader()
         Do While R.Read
             C = New Column(Me, R)
-            If R("colName").ToString.StartsWith("eyeLog") Then
+            If R("colName").ToString.StartsWith(PFX_SCHEMA) Then
                 C = mSystemColumns(CStr(R("colName")))
                 C.OldStatus = ColumnStatuses.Installed
                 C.SetInstallAction(ColumnActions.None)
@@ -78,14 +78,14 @@ Public Class Table
             Command.Parameters.AddWithValue("@objectName", String.Format("[{0}].[{1}].[{2}]", _parent.InitialCatalog, _HistorySchema, _HistoryName))
             R = Command.ExecuteReader()
             Do While R.Read
-                Dim All As String
+                Dim PrefixedName As String
                 Dim colName As String
 
-                All = CStr(R("colName"))
-                If All.StartsWith("old") Then
-                    colName = All.Remove(0, "old".Length)
-                ElseIf All.StartsWith("new") Then
-                    colName = All.Remove(0, "new".Length)
+                PrefixedName = CStr(R("colName"))
+                If PrefixedName.StartsWith(PFX_OLD) Then
+                    colName = PrefixedName.Remove(0, PFX_OLD.Length)
+                ElseIf PrefixedName.StartsWith(PFX_NEW) Then
+                    colName = PrefixedName.Remove(0, PFX_NEW.Length)
                 Else
                     colName = Nothing
                 End If
@@ -106,15 +106,15 @@ Public Class Table
         Script = "SELECT ISNULL((SELECT 1 FROM sysObjects WHERE xtype='TR' AND name=@insertTrigger),0)+ISNULL((SELECT 2 FROM sysObjects WHERE xtype='TR' AND name=@updateTrigger),0)+ISNULL((SELECT 4 FROM sysObjects WHERE xtype='TR' AND name=@deleteTrigger),0)"
         Command.CommandText = Script
         Command.Parameters.Clear()
-        Command.Parameters.AddWithValue("@insertTrigger", String.Format("{0}{1}", "eyeLog_TRI_", mName))
-        Command.Parameters.AddWithValue("@updateTrigger", String.Format("{0}{1}", "eyeLog_TRU_", mName))
-        Command.Parameters.AddWithValue("@deleteTrigger", String.Format("{0}{1}", "eyeLog_TRD_", mName))
+        Command.Parameters.AddWithValue("@insertTrigger", String.Format("{0}{1}", PFX_TRI, mName))
+        Command.Parameters.AddWithValue("@updateTrigger", String.Format("{0}{1}", PFX_TRU, mName))
+        Command.Parameters.AddWithValue("@deleteTrigger", String.Format("{0}{1}", PFX_TRD, mName))
         mOldLogging = CInt(Command.ExecuteScalar)
 
         ' --- Checking the table status to know if the system columns are installed
         TempCount = 0
         For Each C In mSystemColumns.Values
-            If C.OldStatus = ColumnStatuses.Installed AndAlso C.Name <> "eyeLogGuidKey" Then TempCount += 1
+            If C.OldStatus = ColumnStatuses.Installed AndAlso C.Name <> COL_KEY Then TempCount += 1
         Next
         mOldStatus = CType(IIf(TempCount > 0, TableStatuses.Minimum, TableStatuses.None) Or IIf(Not _HistoryName Is Nothing AndAlso _HistoryName.Length > 0, TableStatuses.Standard, TableStatuses.None), TableStatuses)
 
@@ -190,7 +190,7 @@ Public Class Table
             Dim R As TableStatuses
 
             For Each C In mSystemColumns.Values
-                If C.NewStatus = ColumnStatuses.Installed AndAlso C.Name <> "eyeLogGuidKey" Then
+                If C.NewStatus = ColumnStatuses.Installed AndAlso C.Name <> COL_KEY Then
                     TempCountSystem += 1
                 End If
             Next
@@ -310,7 +310,7 @@ Public Class Table
         script.Add(String.Format("{0}{1}", Header, New String("-"c, Math.Max(0, 78 - Header.Length))))
 
         ' --- Installing or removing the GuidKey column
-        C = mSystemColumns("eyeLogGuidKey")
+        C = mSystemColumns(COL_KEY)
         C.SetInstallAction(CType(IIf(NewStatus <> TableStatuses.None, ColumnActions.Install, ColumnActions.Remove), ColumnActions))
 
         ' --- Recreating table if necessary
@@ -330,7 +330,7 @@ Public Class Table
         Dim NameHistory As String
 
         ' --- Sistemo tutte le colonne
-        C = New Column(Me, "eyeLogUpdatedAs", "char", 1, 0, 0, "'I'", True)
+        C = New Column(Me, COL_UPDATED_AS, "char", 1, 0, 0, "'I'", True)
 
         ' --- Creating the table history
         If (NewStatus And TableStatuses.Standard) <> TableStatuses.Standard Then
@@ -341,23 +341,23 @@ Public Class Table
         Else
             If _HistoryName Is Nothing OrElse _HistoryName.Length = 0 Then
                 If _parent.UseSchema Then
-                    SchemaHistory = "eyeLog"
+                    SchemaHistory = PFX_SCHEMA
                     NameHistory = mName
                 Else
                     SchemaHistory = mSchema
-                    NameHistory = String.Format("{0}_{1}", "eyeLog", mName)
+                    NameHistory = String.Format("{0}_{1}", PFX_SCHEMA, mName)
                 End If
 
                 Logging.AppendFormat("{0}CREATE TABLE [{1}].[{2}] (", ControlChars.CrLf, SchemaHistory, NameHistory)
-                Logging.AppendFormat("{0}   {1},", vbCrLf, mSystemColumns("eyeLogGuidKey").ToString2)
-                Logging.AppendFormat("{0}   {1},", vbCrLf, mSystemColumns("eyeLogUpdatedOn").ToString2)
-                Logging.AppendFormat("{0}   {1},", vbCrLf, mSystemColumns("eyeLogUpdatedByUser").ToString2)
-                Logging.AppendFormat("{0}   {1},", vbCrLf, mSystemColumns("eyeLogUpdatedByMachine").ToString2)
-                Logging.AppendFormat("{0}   {1},", vbCrLf, c.ToString2)
+                Logging.AppendFormat("{0}   {1},", vbCrLf, mSystemColumns(COL_KEY).ToHistoryString)
+                Logging.AppendFormat("{0}   {1},", vbCrLf, mSystemColumns(COL_UPDATED_ON).ToHistoryString)
+                Logging.AppendFormat("{0}   {1},", vbCrLf, mSystemColumns(COL_UPDATED_BY_USER).ToHistoryString)
+                Logging.AppendFormat("{0}   {1},", vbCrLf, mSystemColumns(COL_UPDATED_BY_MACHINE).ToHistoryString)
+                Logging.AppendFormat("{0}   {1},", vbCrLf, c.ToHistoryString)
                 For Each c In mUserColumns
                     If c.NewStatus = ColumnStatuses.Installed Then
-                        Logging.AppendFormat("{0}   {1},", vbCrLf, c.ToString2.Replace("[", String.Format("[{0}", "old")))
-                        Logging.AppendFormat("{0}   {1},", vbCrLf, c.ToString2.Replace("[", String.Format("[{0}", "new")))
+                        Logging.AppendFormat("{0}   {1},", vbCrLf, c.ToHistoryString.Replace("[", String.Format("[{0}", PFX_OLD)))
+                        Logging.AppendFormat("{0}   {1},", vbCrLf, c.ToHistoryString.Replace("[", String.Format("[{0}", PFX_NEW)))
                     End If
                 Next
                 Logging.Remove(Logging.Length - 1, 1) ' Removes the last comma
@@ -377,8 +377,8 @@ Public Class Table
 
     Private Sub GetScriptTriggers(ByVal script As List(Of String))
         Dim C As Column
-        Dim ViewNameHistory As String
-        Dim ViewSchemaHistory As String
+        Dim NameHistory As String
+        Dim SchemaHistory As String
         Dim SystemColumns As String
         Dim UserColumnsValue As String
 
@@ -388,14 +388,14 @@ Public Class Table
 
         ' A history table that is kept stays under the names it was installed under.
         If Not _HistoryName Is Nothing AndAlso _HistoryName.Length > 0 Then
-            ViewSchemaHistory = _HistorySchema
-            ViewNameHistory = _HistoryName
+            SchemaHistory = _HistorySchema
+            NameHistory = _HistoryName
         ElseIf _parent.UseSchema Then
-            ViewSchemaHistory = "eyeLog"
-            ViewNameHistory = mName
+            SchemaHistory = PFX_SCHEMA
+            NameHistory = mName
         Else
-            ViewSchemaHistory = mSchema
-            ViewNameHistory = String.Format("{0}_{1}", "eyeLog", mName)
+            SchemaHistory = mSchema
+            NameHistory = String.Format("{0}_{1}", PFX_SCHEMA, mName)
         End If
 
         For Each C In mUserColumns
@@ -404,11 +404,11 @@ Public Class Table
             End If
         Next
 
-        SystemColumns = String.Format("{0},{1},{2},{3},{4}", "eyeLogGuidKey", "eyeLogUpdatedOn", "eyeLogUpdatedByUser", "eyeLogUpdatedByMachine", "eyeLogUpdatedAs")
-        UserColumnsValue = String.Format("{0},{1},{2},{3},{4}", String.Format("{0}{1}", "{1}", "eyeLogGuidKey"), mSystemColumns("eyeLogUpdatedOn").DefaultValue, mSystemColumns("eyeLogUpdatedByUser").DefaultValue, mSystemColumns("eyeLogUpdatedByMachine").DefaultValue, "'{0}'")
+        SystemColumns = String.Format("{0},{1},{2},{3},{4}", COL_KEY, COL_UPDATED_ON, COL_UPDATED_BY_USER, COL_UPDATED_BY_MACHINE, COL_UPDATED_AS)
+        UserColumnsValue = String.Format("{0},{1},{2},{3},{4}", String.Format("{0}{1}", "{1}", COL_KEY), mSystemColumns(COL_UPDATED_ON).DefaultValue, mSystemColumns(COL_UPDATED_BY_USER).DefaultValue, mSystemColumns(COL_UPDATED_BY_MACHINE).DefaultValue, "'{0}'")
 
         ' --- Ensuring to drop the trigger
-        AddScriptItem(script, GetScriptDropObject(mSchema, String.Format("{0}{1}", "eyeLog_TRI_", mName), ObjectTypes.Trigger))
+        AddScriptItem(script, GetScriptDropObject(mSchema, String.Format("{0}{1}", PFX_TRI, mName), ObjectTypes.Trigger))
 
         ' --- Creating the Insert trigger
         script.Add("GO")
@@ -418,10 +418,10 @@ Public Class Table
             Triggers = New StringBuilder
 
             ' --- Insert
-            Triggers.AppendFormat("{0}CREATE TRIGGER [{1}{3}] ON [{2}].[{3}] AFTER INSERT AS", vbCrLf, "eyeLog_TRI_", mSchema, mName)
+            Triggers.AppendFormat("{0}CREATE TRIGGER [{1}{3}] ON [{2}].[{3}] AFTER INSERT AS", vbCrLf, PFX_TRI, mSchema, mName)
             Triggers.AppendFormat("{0}BEGIN", vbCrLf)
             Triggers.AppendFormat("{0}   SET NOCOUNT ON;", vbCrLf)
-            Triggers.AppendFormat("{0}   INSERT INTO [{1}].[{2}] ({3}{4})", vbCrLf, ViewSchemaHistory, ViewNameHistory, String.Format(UserColumnsNew.ToString, "new"), SystemColumns)
+            Triggers.AppendFormat("{0}   INSERT INTO [{1}].[{2}] ({3}{4})", vbCrLf, SchemaHistory, NameHistory, String.Format(UserColumnsNew.ToString, PFX_NEW), SystemColumns)
             Triggers.AppendFormat("{0}   SELECT {1}{2}", vbCrLf, String.Format(UserColumnsNew.ToString, ""), String.Format(UserColumnsValue, "I", ""))
             Triggers.AppendFormat("{0}   FROM Inserted;", vbCrLf)
             Triggers.AppendFormat("{0}END;", vbCrLf)
@@ -431,7 +431,7 @@ Public Class Table
         End If
 
         ' --- Ensuring to drop the trigger
-        AddScriptItem(script, GetScriptDropObject(mSchema, String.Format("{0}{1}", "eyeLog_TRU_", mName), ObjectTypes.Trigger))
+        AddScriptItem(script, GetScriptDropObject(mSchema, String.Format("{0}{1}", PFX_TRU, mName), ObjectTypes.Trigger))
 
         ' --- Creating the Update trigger
         script.Add("GO")
@@ -440,23 +440,23 @@ Public Class Table
             Triggers = New StringBuilder
 
             ' --- Update
-            Triggers.AppendFormat("{0}CREATE TRIGGER [{1}{3}] ON [{2}].[{3}] AFTER UPDATE AS", vbCrLf, "eyeLog_TRU_", mSchema, mName)
+            Triggers.AppendFormat("{0}CREATE TRIGGER [{1}{3}] ON [{2}].[{3}] AFTER UPDATE AS", vbCrLf, PFX_TRU, mSchema, mName)
             Triggers.AppendFormat("{0}BEGIN", vbCrLf)
             Triggers.AppendFormat("{0}   SET NOCOUNT ON;", vbCrLf)
             If (NewStatus And TableStatuses.Minimum) = TableStatuses.Minimum Then
                 Triggers.AppendFormat("{0}   UPDATE [{1}].[{2}] SET ", vbCrLf, mSchema, mName)
                 For Each C In mSystemColumns.Values
                     If C.NewStatus = ColumnStatuses.Installed AndAlso C.UpdateOnUpdate Then
-                        Triggers.AppendFormat("{0}      {1}={2},", vbCrLf, C.Name, IIf(C.Name = "eyeLogUpdatedAs", "'U'", C.DefaultValue))
+                        Triggers.AppendFormat("{0}      {1}={2},", vbCrLf, C.Name, IIf(C.Name = COL_UPDATED_AS, "'U'", C.DefaultValue))
                     End If
                 Next
                 Triggers.Remove(Triggers.Length - 1, 1)
-                Triggers.AppendFormat("{0}   WHERE {1} IN (SELECT {1} FROM Inserted);", vbCrLf, "eyeLogGuidKey")
+                Triggers.AppendFormat("{0}   WHERE {1} IN (SELECT {1} FROM Inserted);", vbCrLf, COL_KEY)
             End If
             If (NewStatus And TableStatuses.Standard) = TableStatuses.Standard AndAlso (mNewLogging And LogActions.Update) = LogActions.Update Then
-                Triggers.AppendFormat("{0}      INSERT INTO [{1}].[{2}] ({3}{4}{5})", vbCrLf, ViewSchemaHistory, ViewNameHistory, String.Format(UserColumnsNew.ToString, "old"), String.Format(UserColumnsNew.ToString, "new"), SystemColumns)
+                Triggers.AppendFormat("{0}      INSERT INTO [{1}].[{2}] ({3}{4}{5})", vbCrLf, SchemaHistory, NameHistory, String.Format(UserColumnsNew.ToString, PFX_OLD), String.Format(UserColumnsNew.ToString, PFX_NEW), SystemColumns)
                 Triggers.AppendFormat("{0}      SELECT {1}{2}{3} ", vbCrLf, String.Format(UserColumnsNew.ToString, "D."), String.Format(UserColumnsNew.ToString, "I."), String.Format(UserColumnsValue, "U", "I."))
-                Triggers.AppendFormat("{0}      FROM Inserted I FULL OUTER JOIN Deleted D ON I.{1}=D.{1};", vbCrLf, "eyeLogGuidKey")
+                Triggers.AppendFormat("{0}      FROM Inserted I FULL OUTER JOIN Deleted D ON I.{1}=D.{1};", vbCrLf, COL_KEY)
             End If
 
             Triggers.AppendFormat("{0}END;", vbCrLf)
@@ -466,7 +466,7 @@ Public Class Table
         End If
 
         ' --- Ensuring to drop the trigger
-        AddScriptItem(script, GetScriptDropObject(mSchema, String.Format("{0}{1}", "eyeLog_TRD_", mName), ObjectTypes.Trigger))
+        AddScriptItem(script, GetScriptDropObject(mSchema, String.Format("{0}{1}", PFX_TRD, mName), ObjectTypes.Trigger))
 
         ' --- Creating the Delete trigger
         script.Add("GO")
@@ -474,12 +474,12 @@ Public Class Table
         If (NewStatus And TableStatuses.Standard) = TableStatuses.Standard AndAlso (mNewLogging And LogActions.Delete) = LogActions.Delete Then
             Triggers = New StringBuilder
             ' --- Delete
-            Triggers.AppendFormat("{0}CREATE TRIGGER [{1}{3}] ON [{2}].[{3}] AFTER DELETE AS", vbCrLf, "eyeLog_TRD_", mSchema, mName)
+            Triggers.AppendFormat("{0}CREATE TRIGGER [{1}{3}] ON [{2}].[{3}] AFTER DELETE AS", vbCrLf, PFX_TRD, mSchema, mName)
             Triggers.AppendFormat("{0}BEGIN", vbCrLf)
             Triggers.AppendFormat("{0}   SET NOCOUNT ON;", vbCrLf)
-            Triggers.AppendFormat("{0}   INSERT INTO [{1}].[{2}] ({3}{4})", vbCrLf, ViewSchemaHistory, ViewNameHistory, String.Format(UserColumnsNew.ToString, "old"), SystemColumns)
+            Triggers.AppendFormat("{0}   INSERT INTO [{1}].[{2}] ({3}{4})", vbCrLf, SchemaHistory, NameHistory, String.Format(UserColumnsNew.ToString, PFX_OLD), SystemColumns)
             Triggers.AppendFormat("{0}   SELECT {1}{2}", vbCrLf, String.Format(UserColumnsNew.ToString, ""), String.Format(UserColumnsValue, "D", ""))
-            Triggers.AppendFormat("{0}   FROM Deleted;", vbCrLf, String.Format(UserColumnsNew.ToString, ""))
+            Triggers.AppendFormat("{0}   FROM Deleted;", vbCrLf)
             Triggers.AppendFormat("{0}END;", vbCrLf)
             AddScriptItem(script, Triggers.ToString)
             script.Add("GO")

@@ -39,7 +39,7 @@ Public Class EnumTree
   Private Sub BuildTree()
 
     Dim i, m, n As Integer
-    Dim nMaxBitIndex As Integer
+    Dim nParentless As Integer
     Dim enums As Array
     Dim node As Node
     Dim node2 As Node
@@ -83,21 +83,20 @@ Public Class EnumTree
 
     i = 0
     node2 = Nothing
-    ' nMaxBitIndex ends as the count of parentless members, and node2 ends on the largest value of
+    ' nParentless ends as the count of parentless members, and node2 ends on the largest value of
     ' the highest level.
     While i < nodes.Values.Count
       If nodes.Values(i).Count = 0 Then
         nodes.RemoveAt(i)
       Else
-        nMaxBitIndex += nodes.Values(i).Count
-        ' Последний самый сложный элемент с максимальным значением.
+        nParentless += nodes.Values(i).Count
         node2 = nodes.Values(i).Values(nodes.Values(i).Values.Count - 1)
         i += 1
       End If
     End While
 
     ' With more than one parentless member the enum has no single root, and no tree is built.
-    If nMaxBitIndex = 1 Then
+    If nParentless = 1 Then
       mRoot = node2
     Else
       Throw New ArgumentException(String.Format("The enum {0} has no member that holds all the others.", mEnumType.Name), "enumType")
