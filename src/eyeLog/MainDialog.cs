@@ -380,7 +380,7 @@ namespace eyeLog
                     // InvalidCastException here.
                     return (UInt64)rootNode.Tag;
                 case CheckBoxState.Unchecked:
-                    return (UInt64)0;
+                    return 0;
                 case CheckBoxState.Indeterminate:
                     val = 0;
                     foreach (ThreeStateTreeNode childNode in rootNode.Nodes)
