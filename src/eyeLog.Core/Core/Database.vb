@@ -99,15 +99,10 @@ Public Class Database
 
     Public Sub New(ByVal parent As eyeLog.Core.Kernel, ByVal row As System.Data.DataRow)
         Me._parent = parent
-        ' A missing row means no log table is recorded yet. With InitialCatalog "Sales" the
-        ' defaults are [eyeLog].[Sales_DATABASE_EVENTS] when UseSchema is set, and
-        ' [dbo].[eyeLog_Sales_DATABASE_EVENTS] otherwise.
+        ' A missing row means no log table is recorded yet.
         If row Is Nothing Then
             Me.mOldStatus = Constants.DatabaseStatuses.None
-            Me.mSchema = IIf(Me._parent.UseSchema, Constants.PFX_SCHEMA, "dbo")
-            Me.mTable = IIf(Me._parent.UseSchema, _
-                            String.Format("{0}{1}", Me._parent.InitialCatalog, Constants.SFX_TRIGGER_DDL), _
-                            String.Format("{0}_{1}{2}", Constants.PFX_SCHEMA, Me._parent.InitialCatalog, Constants.SFX_TRIGGER_DDL))
+            Me.SetDefaultNames()
         Else
             Me.mOldStatus = Constants.DatabaseStatuses.Installed
             Me.mSchema = CStr(row.Item("tblSchema"))
@@ -154,6 +149,18 @@ Public Class Database
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The names of the current UseSchema. With InitialCatalog "Sales" they are
+    ''' [eyeLog].[Sales_DATABASE_EVENTS] when UseSchema is set, and [dbo].[eyeLog_Sales_DATABASE_EVENTS]
+    ''' otherwise.
+    ''' </summary>
+    Private Sub SetDefaultNames()
+        Me.mSchema = IIf(Me._parent.UseSchema, Constants.PFX_SCHEMA, "dbo")
+        Me.mTable = IIf(Me._parent.UseSchema, _
+                        String.Format("{0}{1}", Me._parent.InitialCatalog, Constants.SFX_TRIGGER_DDL), _
+                        String.Format("{0}_{1}{2}", Constants.PFX_SCHEMA, Me._parent.InitialCatalog, Constants.SFX_TRIGGER_DDL))
+    End Sub
+
     Public Sub GetScript(ByVal script As System.Collections.Generic.List(Of String))
         Dim pHeader As String = String.Format("--- Table: [{0}].[{1}{2}]", Constants.PFX_SCHEMA, Me._parent.InitialCatalog, Constants.SFX_TRIGGER_DDL)
         ' The header is padded with dashes to 78 characters. With InitialCatalog "Sales" the
@@ -162,10 +169,7 @@ Public Class Database
         ' A table not installed yet takes the default names of the current UseSchema; one read
         ' from an existing row keeps the names it was installed under.
         If Me.mOldStatus = Constants.DatabaseStatuses.None Then
-            Me.mSchema = IIf(Me._parent.UseSchema, Constants.PFX_SCHEMA, "dbo")
-            Me.mTable = IIf(Me._parent.UseSchema, _
-                            String.Format("{0}{1}", Me._parent.InitialCatalog, Constants.SFX_TRIGGER_DDL), _
-                            String.Format("{0}_{1}{2}", Constants.PFX_SCHEMA, Me._parent.InitialCatalog, Constants.SFX_TRIGGER_DDL))
+            Me.SetDefaultNames()
         End If
         Me.mTrigger = String.Format("{0}{1}{2}", Constants.PFX_TRIGGER_DDL, Me._parent.InitialCatalog, Constants.SFX_TRIGGER_DDL)
         ' The trigger is always dropped first because it inserts into the table. It is recreated

@@ -116,6 +116,29 @@ Namespace Core
       End Get
     End Property
 
+    ''' <summary>
+    ''' The eyeLog schema is created only on Sql2005 when it is missing and some table needs Standard
+    ''' logging or database logging becomes Installed.
+    ''' </summary>
+    Private ReadOnly Property CreatesSchema() As Boolean
+      Get
+        Return mVersion = SqlVersion.Sql2005 AndAlso Not mSchemaFound AndAlso _
+          ((Me.NewStatus And TableStatuses.Standard) = TableStatuses.Standard OrElse mDatabase.NewStatus = DatabaseStatuses.Installed)
+      End Get
+    End Property
+
+    ''' <summary>
+    ''' The eyeLog schema is dropped only if it existed before, no table still needs Standard logging
+    ''' and the database-level table does not stay in it.
+    ''' </summary>
+    Private ReadOnly Property DropsSchema() As Boolean
+      Get
+        Return mVersion <> SqlVersion.Sql2000 AndAlso mSchemaFound AndAlso _
+          (Me.NewStatus And TableStatuses.Standard) <> TableStatuses.Standard AndAlso _
+          Not (mDatabase.NewStatus = DatabaseStatuses.Installed AndAlso mDatabase.Schema = PFX_SCHEMA)
+      End Get
+    End Property
+
 #Region "Public shared methods section"
 
     Public Shared Function GetVersionInfo() As String
@@ -429,20 +452,14 @@ Namespace Core
       ' database.
       AddScriptItem(script, String.Format("USE {1};", vbCrLf, _csb.InitialCatalog))
       AddScriptItem(script, String.Format("GO{0}", vbCrLf))
-      ' The schema must exist before the generated statements that use it. It is created only on
-      ' Sql2005 when it is missing and some table needs Standard logging or database logging
-      ' becomes Installed.
-      If mVersion = SqlVersion.Sql2005 AndAlso Not mSchemaFound AndAlso _
-          ((Me.NewStatus And TableStatuses.Standard) = TableStatuses.Standard OrElse mDatabase.NewStatus = DatabaseStatuses.Installed) Then
+      ' The schema must exist before the generated statements that use it.
+      If CreatesSchema Then
         AddScriptItem(script, String.Format("CREATE SCHEMA {1};", vbCrLf, PFX_SCHEMA))
         AddScriptItem(script, String.Format("GO{0}", vbCrLf))
       End If
       GenerateScript(script)
-      ' The schema is dropped after all table changes, and only if it existed before, no table
-      ' still needs Standard logging and the database-level table does not stay in it.
-      If mVersion <> SqlVersion.Sql2000 AndAlso mSchemaFound AndAlso _
-          (Me.NewStatus And TableStatuses.Standard) <> TableStatuses.Standard AndAlso _
-          Not (mDatabase.NewStatus = DatabaseStatuses.Installed AndAlso mDatabase.Schema = PFX_SCHEMA) Then
+      ' The schema is dropped after all table changes.
+      If DropsSchema Then
         AddScriptItem(script, String.Format("IF EXISTS (SELECT * FROM sys.schemas WHERE schema_id = SCHEMA_ID('{1}'))", vbCrLf, PFX_SCHEMA))
         AddScriptItem(script, String.Format("DROP SCHEMA {1};", vbCrLf, PFX_SCHEMA))
         AddScriptItem(script, String.Format("GO{0}", vbCrLf))
@@ -482,11 +499,10 @@ Namespace Core
       Dim cmd As SqlClient.SqlCommand = dbc.CreateCommand
       cmd.Transaction = tx
       Try
-        If mVersion = SqlVersion.Sql2005 AndAlso Not mSchemaFound AndAlso _
-            ((Me.NewStatus And TableStatuses.Standard) = TableStatuses.Standard OrElse mDatabase.NewStatus = DatabaseStatuses.Installed) Then
+        If CreatesSchema Then
           ' CREATE SCHEMA must be the first statement in its batch, so it is sent as its own
           ' command. It runs inside the same transaction, so a later failure rolls it back.
-          cmd.CommandText = String.Format("{0}CREATE SCHEMA {1};", vbCrLf, "eyeLog")
+          cmd.CommandText = String.Format("{0}CREATE SCHEMA {1};", vbCrLf, PFX_SCHEMA)
           cmd.ExecuteNonQuery()
         End If
         Dim i As Integer
@@ -501,9 +517,7 @@ Namespace Core
           End If
         Next
         RaiseEvent OnPostProcess(Me, New ProgressEventArgs("Finalizing script"))
-        If mVersion <> SqlVersion.Sql2000 AndAlso mSchemaFound AndAlso _
-            (Me.NewStatus And TableStatuses.Standard) <> TableStatuses.Standard AndAlso _
-            Not (mDatabase.NewStatus = DatabaseStatuses.Installed AndAlso mDatabase.Schema = PFX_SCHEMA) Then
+        If DropsSchema Then
           cmd.CommandText = String.Format("{0}IF EXISTS (SELECT * FROM sys.schemas WHERE schema_id = SCHEMA_ID('{1}')) DROP SCHEMA {1}", _
               vbCrLf, PFX_SCHEMA)
           cmd.ExecuteNonQuery()
